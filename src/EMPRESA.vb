@@ -23,13 +23,12 @@ Public Class Empresa
         cnn = New SqlConnection
         cnn = ser.Abrir()
         ' The codEmpresa passed in is ignored. The value from MaximoMas1 is the one inserted and
-        ' returned. This call sits outside the Try, so its exceptions reach the caller instead of
-        ' giving 0.
-        codEmpresa = sentFuncion.MaximoMas1("CODEMPRESA", "EMPRESA", cnn)
+        ' returned.
         Try
-            ' Now is turned to text and parsed back under es-PY. The result is then stored as text
-            ' in strFecha, so FECGRA is sent as a string that SQL Server converts.
-            Fecha_y_hora_de_la_actualizacion_del_sistema = DateTime.Parse(Now(), formato)
+            codEmpresa = sentFuncion.MaximoMas1("CODEMPRESA", "EMPRESA", cnn)
+            ' FECGRA is sent as a DateTime parameter, so neither the culture nor the server's date
+            ' format can swap day and month.
+            Fecha_y_hora_de_la_actualizacion_del_sistema = Now()
             strFecha = Fecha_y_hora_de_la_actualizacion_del_sistema
             sql = ""
             sql = "INSERT INTO Empresa(CODEMPRESA, USUGRA, NOMFANTASIA, NOMCONTRIBUYENTE, RUCCONTRIBUYENTE, NOMREPRESENTANTE, RUCREPRESENTANTE, " & _
@@ -55,7 +54,7 @@ Public Class Empresa
             cmd.Parameters.AddWithValue("@EMAIL", If(email, ""))
             cmd.Parameters.AddWithValue("@NUMREGPATRONAL", If(numregpatronal, ""))
             cmd.Parameters.AddWithValue("@RETENTOR", retentor)
-            cmd.Parameters.AddWithValue("@FECGRA", If(strFecha, ""))
+            cmd.Parameters.AddWithValue("@FECGRA", Fecha_y_hora_de_la_actualizacion_del_sistema)
             cmd.ExecuteNonQuery()
             Return codEmpresa
         Catch
@@ -93,7 +92,7 @@ Public Class Empresa
         cnn = ser.Abrir()
 
         Try
-            Fecha_y_hora_de_la_actualizacion_del_sistema = DateTime.Parse(Now(), formato)
+            Fecha_y_hora_de_la_actualizacion_del_sistema = Now()
             strFecha = Fecha_y_hora_de_la_actualizacion_del_sistema
             sql = ""
             sql = "UPDATE Empresa SET " & _
@@ -119,13 +118,13 @@ Public Class Empresa
             cmd.Parameters.AddWithValue("@EMAIL", If(email, ""))
             cmd.Parameters.AddWithValue("@NUMREGPATRONAL", If(numregpatronal, ""))
             cmd.Parameters.AddWithValue("@RETENTOR", retentor)
-            cmd.Parameters.AddWithValue("@FECGRA", If(strFecha, ""))
+            cmd.Parameters.AddWithValue("@FECGRA", Fecha_y_hora_de_la_actualizacion_del_sistema)
             cmd.Parameters.AddWithValue("@CODEMPRESA", codEmpresa)
             cmd.ExecuteNonQuery()
 
             ' A Nothing path also skips this block, since Nothing equals "" here.
             If direccionimagen <> "" Then
-                file = New System.IO.FileStream(direccionimagen, IO.FileMode.Open)
+                file = New System.IO.FileStream(direccionimagen, IO.FileMode.Open, IO.FileAccess.Read)
                 ' A file over Int32.MaxValue bytes makes CInt throw. The first UPDATE has already
                 ' run by then, so a False result can still leave the text fields changed.
                 ReDim datos(CInt(file.Length) - 1)
@@ -139,12 +138,12 @@ Public Class Empresa
                 cmd.Parameters.Add("@IMAGEN", SqlDbType.Image)
                 cmd.Parameters("@IMAGEN").Value = datos
                 cmd.ExecuteNonQuery()
-                file.Close()
             End If
 
         Catch
             Return False
         Finally
+            If file IsNot Nothing Then file.Close()
             cnn.Close()
         End Try
         Return True
@@ -158,8 +157,11 @@ Public Class Empresa
         da = New SqlDataAdapter
         da = New SqlDataAdapter("SELECT CODEMPRESA FROM EMPRESA", cnn)
         ds = New DataSet
-        da.Fill(ds)
-        cnn.Close()
+        Try
+            da.Fill(ds)
+        Finally
+            cnn.Close()
+        End Try
         Return ds
     End Function
     Public Function DsRecorrerDescripcion(ByVal codigo_de_busqueda As Long) As DataSet
@@ -175,8 +177,11 @@ Public Class Empresa
         " FROM EMPRESA WHERE CODEMPRESA = " & _
         codigo_de_busqueda & "", cnn)
         ds = New DataSet
-        da.Fill(ds)
-        cnn.Close()
+        Try
+            da.Fill(ds)
+        Finally
+            cnn.Close()
+        End Try
         Return ds
     End Function
     ''' <summary>
@@ -190,8 +195,11 @@ Public Class Empresa
         sql = "SELECT CODEMPRESA AS Codigo, rtrim(NOMFANTASIA) AS Descripcion FROM EMPRESA ORDER BY NOMFANTASIA"
         Try
             cmd = New SqlCommand(sql, cnn)
-            dr = cmd.ExecuteReader()
+            dr = cmd.ExecuteReader(CommandBehavior.CloseConnection)
             Return dr
+        Catch
+            cnn.Close()
+            Throw
         Finally
 
         End Try

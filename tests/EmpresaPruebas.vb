@@ -5,7 +5,7 @@ Public Class EmpresaPruebas
     Public Sub New()
         CultureInfo.CurrentCulture = New CultureInfo("es-PY")
         Dim puerto = ServidorSql.Servidor.Iniciar(0, IO.Path.Combine(AppContext.BaseDirectory, "EMPRESA.sql"))
-        Environment.SetEnvironmentVariable("SENTEMPRESA_CONEXION", "Server=127.0.0.1," & puerto & ";User ID=sa;Password=sa")
+        Environment.SetEnvironmentVariable("SENTEMPRESA_CONEXION", "Server=127.0.0.1," & puerto & ";User ID=sa;Password=sa;Max Pool Size=1")
     End Sub
 
     Private Function Nueva(ByVal nomfantasia As String) As Integer
@@ -22,6 +22,9 @@ Public Class EmpresaPruebas
         Assert.Equal(1, Nueva("Uno"))
         Assert.Equal(2, Nueva("Dos"))
         Assert.Equal({1L, 2L}, Codigos())
+        CultureInfo.CurrentCulture = New CultureInfo("en-US")
+        Dim fila = empresa.DsRecorrerDescripcion(Nueva("Tres")).Tables(0).Rows(0)
+        Assert.InRange(CDate(fila("FECGRA")), Now.AddMinutes(-1), Now)
     End Sub
 
     <Fact>
@@ -37,6 +40,7 @@ Public Class EmpresaPruebas
     <Fact>
     Public Sub ModificarCambiaLosCamposYGuardaElMembrete()
         Dim codigo = Nueva("Uno")
+        CultureInfo.CurrentCulture = New CultureInfo("en-US")
         Dim imagen = IO.Path.GetTempFileName()
         IO.File.WriteAllBytes(imagen, {137, 80, 78, 71, 0, 255})
         Assert.True(empresa.Modificar(codigo, 7, "Otra", "Contribuyente 2", "80099999-1", "Rep 2", "7654321", _
@@ -46,6 +50,7 @@ Public Class EmpresaPruebas
         Assert.Equal("Otra", CStr(fila("NOMFANTASIA")))
         Assert.Equal("Contribuyente 2", CStr(fila("NOMCONTRIBUYENTE")))
         Assert.Equal(0, CInt(fila("RETENTOR")))
+        Assert.InRange(CDate(fila("FECGRA")), Now.AddMinutes(-1), Now)
         Assert.Equal(IO.File.ReadAllBytes(imagen), CType(fila("IMAGEN"), Byte()))
         Assert.False(empresa.Modificar(codigo, 7, "Otra", "", "", "", "", "", "", "", "", "", 0, imagen & ".no"))
     End Sub
@@ -70,5 +75,6 @@ Public Class EmpresaPruebas
         End While
         dr.Close()
         Assert.Equal({"2 Alfa", "1 Zeta"}, leidas)
+        empresa.TodosLasEmpresas().Close()
     End Sub
 End Class

@@ -86,6 +86,9 @@ Public Class Servidor
                             r.ReadBytes(7)
                             n = r.ReadUInt16()
                             If n <> &HFFFF Then v = New String(r.ReadChars(n \ 2))
+                        Case &H6F
+                            r.ReadByte()
+                            If r.ReadByte() = 8 Then v = New DateTime(1900, 1, 1).AddDays(r.ReadInt32()).AddMilliseconds(r.ReadInt32() / 0.3)
                         Case &H22
                             r.ReadInt32()
                             n = r.ReadInt32()
