@@ -8,8 +8,6 @@ Public Class Empresa
     Dim dr As SqlDataReader
     Dim da As SqlDataAdapter
     Dim cnn As SqlConnection
-    Dim strFecha As String
-    Dim formato As New System.Globalization.CultureInfo("es-PY", True)
     Dim fecha As DateTime
     Dim Fecha_y_hora_de_la_actualizacion_del_sistema As DateTime
     Dim file As System.IO.FileStream
@@ -29,7 +27,6 @@ Public Class Empresa
             ' FECGRA is sent as a DateTime parameter, so neither the culture nor the server's date
             ' format can swap day and month.
             Fecha_y_hora_de_la_actualizacion_del_sistema = Now()
-            strFecha = Fecha_y_hora_de_la_actualizacion_del_sistema
             sql = ""
             sql = "INSERT INTO Empresa(CODEMPRESA, USUGRA, NOMFANTASIA, NOMCONTRIBUYENTE, RUCCONTRIBUYENTE, NOMREPRESENTANTE, RUCREPRESENTANTE, " & _
             " DESEMPRESA, DIRECCION, TELEFONO, EMAIL, NUMREGPATRONAL, RETENTOR, FECGRA) " & _
@@ -93,7 +90,6 @@ Public Class Empresa
 
         Try
             Fecha_y_hora_de_la_actualizacion_del_sistema = Now()
-            strFecha = Fecha_y_hora_de_la_actualizacion_del_sistema
             sql = ""
             sql = "UPDATE Empresa SET " & _
             "USUGRA=@USUGRA, NOMFANTASIA = @NOMFANTASIA" & _
