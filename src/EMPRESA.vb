@@ -18,7 +18,6 @@ Public Class Empresa
     ByVal nomrepresentante As String, ByVal rucrepresentante As String, ByVal desempresa As String, _
     ByVal direccion As String, ByVal telefono As String, ByVal email As String, ByVal numregpatronal As String, _
     ByVal retentor As Integer) As Integer
-        cnn = New SqlConnection
         cnn = ser.Abrir()
         ' The codEmpresa passed in is ignored. The value from MaximoMas1 is the one inserted and
         ' returned.
@@ -85,7 +84,6 @@ Public Class Empresa
     ByVal nomrepresentante As String, ByVal rucrepresentante As String, ByVal desempresa As String, _
     ByVal direccion As String, ByVal telefono As String, ByVal email As String, ByVal numregpatronal As String, _
     ByVal retentor As Integer, ByVal direccionimagen As String) As Boolean
-        cnn = New SqlConnection
         cnn = ser.Abrir()
 
         Try
@@ -148,7 +146,6 @@ Public Class Empresa
     ''' Returns only the codes, with no ordering.
     ''' </summary>
     Public Function DsRecorrerCodigo() As DataSet
-        cnn = New SqlConnection
         cnn = ser.Abrir()
         da = New SqlDataAdapter
         da = New SqlDataAdapter("SELECT CODEMPRESA FROM EMPRESA", cnn)
@@ -161,7 +158,6 @@ Public Class Empresa
         Return ds
     End Function
     Public Function DsRecorrerDescripcion(ByVal codigo_de_busqueda As Long) As DataSet
-        cnn = New SqlConnection
         cnn = ser.Abrir()
         da = New SqlDataAdapter
         da = New SqlDataAdapter("SELECT USUGRA, RTRIM(NOMFANTASIA) as NOMFANTASIA, RTRIM(NOMCONTRIBUYENTE) AS NOMCONTRIBUYENTE, " & _
